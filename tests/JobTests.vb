@@ -54,7 +54,7 @@ End Class
 ' One test a job of ../shared/JOBS.md: each runs PNEmailExchangeForm.exe as a user does and reads
 ' what the stand-in server delivered.
 Public Class JobTests
-    Implements IClassFixture(Of StandInExchange)
+    Implements IClassFixture(Of StandInExchange), IDisposable
     Public Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
     Public Shared ReadOnly Output As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c).Substring(Path.Combine(Root, "tests").Length)
     Private Shared ReadOnly Program As String = Root & "/src" & Output & "/PNEmailExchangeForm.exe"
@@ -64,7 +64,12 @@ Public Class JobTests
 
     Public Sub New(exchange As StandInExchange)
         Me.Exchange = exchange
-        For Each entry As String In Directory.GetDirectories(Path.Combine(exchange.Work, "mailbox"))
+        Dispose()
+    End Sub
+
+    ' Empties the mailbox and removes the logs, before and after each test.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each entry As String In Directory.GetDirectories(Path.Combine(Exchange.Work, "mailbox"))
             Directory.Delete(entry, True)
         Next
         File.Delete(ErrorLog)
