@@ -39,12 +39,12 @@ Public Class frmEmailExchange
                         Case 7
                             Subject = argument
                         Case 8
-                            ' A plain body that happens to be valid Base64 with a length divisible
-                            ' by 4 is decoded too, and the result is read as ASCII.
+                            ' A plain body of one word that happens to be valid Base64 with a length
+                            ' divisible by 4 is decoded too, and the result is read as UTF-8.
                             If IsBase64Encoded(argument) Then
                                 Dim encodedBytes As Byte()
                                 encodedBytes = Convert.FromBase64String(argument)
-                                Body = System.Text.Encoding.ASCII.GetString(encodedBytes)
+                                Body = System.Text.Encoding.UTF8.GetString(encodedBytes)
                             Else
                                 Body = argument
                             End If
@@ -59,23 +59,31 @@ Public Class frmEmailExchange
                     i = i + 1
                 Next
 
-                ' Any missing required value ends setup before the worker starts. Attachment path,
-                ' attachment name and ThrowMsg are optional.
+                ' Any missing required value ends the program before the worker starts. Attachment
+                ' path, attachment name and ThrowMsg are optional.
                 If ExchangeVersion = "" Then
+                    Application.Exit()
                     Exit Sub
                 ElseIf Domain = "" Then
+                    Application.Exit()
                     Exit Sub
                 ElseIf SmtpServer = "" Then
+                    Application.Exit()
                     Exit Sub
                 ElseIf Account = "" Then
+                    Application.Exit()
                     Exit Sub
                 ElseIf Password = "" Then
+                    Application.Exit()
                     Exit Sub
                 ElseIf ToEmail = "" Then
+                    Application.Exit()
                     Exit Sub
                 ElseIf Subject = "" Then
+                    Application.Exit()
                     Exit Sub
                 ElseIf Body = "" Then
+                    Application.Exit()
                     Exit Sub
                 End If
                 ' The {Crlf} token is replaced after Base64 decoding, so it works in both plain
@@ -143,13 +151,16 @@ Public Class frmEmailExchange
                     If System.IO.File.Exists(AttachmentPath) Then
                         Dim File As System.IO.FileInfo = New System.IO.FileInfo(AttachmentPath)
                         ' The file is copied so that the attachment carries AttachmentName. CopyTo
-                        ' without overwrite throws if that name already exists there, and the copy
-                        ' is deleted only after Send succeeds.
+                        ' without overwrite throws if that name already exists there, so the copy
+                        ' is deleted after Send, whether it succeeds or not.
                         File.CopyTo(Environment.CurrentDirectory & "\" & AttachmentName)
                         If System.IO.File.Exists(Environment.CurrentDirectory & "\" & AttachmentName) Then
                             message.Attachments.AddFileAttachment(Environment.CurrentDirectory & "\" & AttachmentName)
-                            message.Send()
-                            System.IO.File.Delete(Environment.CurrentDirectory & "\" & AttachmentName)
+                            Try
+                                message.Send()
+                            Finally
+                                System.IO.File.Delete(Environment.CurrentDirectory & "\" & AttachmentName)
+                            End Try
                         Else
                             message.Send()
                         End If
@@ -182,9 +193,9 @@ Public Class frmEmailExchange
         Try
             Dim decodedBytes As Byte()
             decodedBytes = System.Convert.FromBase64String(str)
-            ' FromBase64String tolerates whitespace, so spaces are removed before the length
-            ' check. For example, "QUJD" has 4 characters and passes.
-            Return (str.Replace(" ", "").Length Mod 4 = 0)
+            ' FromBase64String tolerates whitespace, so a text with spaces is taken as plain.
+            ' For example, "QUJD" has 4 characters and passes.
+            Return (Not str.Contains(" ") AndAlso str.Length Mod 4 = 0)
         Catch
             Return False
         End Try

@@ -95,8 +95,7 @@ Public Class JobTests
     Public Sub StartsOnlyWithEveryRequiredArgument()
         Assert.True(Run().WaitForExit(15000))
         Dim withoutSubject As Process = Run("localhost:" & Exchange.Port, "bob", "secret", "3", "CORP", "alice@example.com", "", "Text")
-        Assert.False(withoutSubject.WaitForExit(15000))
-        withoutSubject.Kill()
+        Assert.True(withoutSubject.WaitForExit(15000))
         Assert.Empty(Finish(withoutSubject))
     End Sub
 
@@ -106,21 +105,24 @@ Public Class JobTests
         Assert.Equal("Version: Exchange2010_SP2" & vbCrLf & "From: CORP\bob" & vbCrLf & "To: alice@example.com" & vbCrLf & _
                      "Subject: Hallo" & vbCrLf & vbCrLf & "Zeile 1" & vbCrLf & "Zeile 2", _
                      File.ReadAllText(Path.Combine(delivered.Single(), "message.txt")))
+        Dim twoWords As String = Finish(Send("3", "Guten Tag")).Single(Function(entry) entry <> delivered(0))
+        Assert.EndsWith(vbCrLf & vbCrLf & "Guten Tag", File.ReadAllText(Path.Combine(twoWords, "message.txt")))
     End Sub
 
     <Fact>
     Public Sub DecodesBase64Body()
-        Dim body As String = Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("Zeile A{Crlf}Zeile B"))
+        Dim body As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("Grüße{Crlf}Zeile B"))
         Dim delivered As String() = Finish(Send("0", body))
         Dim message As String = File.ReadAllText(Path.Combine(delivered.Single(), "message.txt"))
         Assert.StartsWith("Version: Exchange2007_SP1", message)
-        Assert.EndsWith(vbCrLf & vbCrLf & "Zeile A" & vbCrLf & "Zeile B", message)
+        Assert.EndsWith(vbCrLf & vbCrLf & "Grüße" & vbCrLf & "Zeile B", message)
     End Sub
 
     <Fact>
     Public Sub AttachesCopyUnderItsName()
         Dim bytes As Byte() = Enumerable.Range(0, 3000).Select(Function(i) CByte(i Mod 251)).ToArray()
         File.WriteAllBytes(Path.Combine(Exchange.Work, "data.bin"), bytes)
+        Assert.Empty(Finish(Run("localhost:" & Exchange.Port, "bob", "falsch", "5", "CORP", "alice@example.com", "Hallo", "Text", "data.bin", "Bericht.pdf")))
         Dim delivered As String() = Finish(Send("5", "Mit Anhang", "data.bin", "Bericht.pdf"), _
                                            Send("5", "Ohne Anhang", "fehlt.bin", "Fehlt.pdf"))
         Assert.Equal(2, delivered.Length)
