@@ -5,7 +5,7 @@ Imports System.Security.Cryptography.X509Certificates
 
 Public Class frmEmailExchange
 
-    Dim SmtpServer, Account, Password, ToEmail, Subject, Body, AttachmentPath, AttachmentName As String
+    Dim ExchangeServer, Account, Password, ToEmail, Subject, Body, AttachmentPath, AttachmentName As String
     Dim ThrowMsg As String
     Dim ExchangeVersion, Domain As String
     Dim Status As String = ""
@@ -25,7 +25,7 @@ Public Class frmEmailExchange
                         Case 0, -1
 
                         Case 1
-                            SmtpServer = argument
+                            ExchangeServer = argument
                         Case 2
                             Account = argument
                         Case 3
@@ -67,7 +67,7 @@ Public Class frmEmailExchange
                 ElseIf Domain = "" Then
                     Application.Exit()
                     Exit Sub
-                ElseIf SmtpServer = "" Then
+                ElseIf ExchangeServer = "" Then
                     Application.Exit()
                     Exit Sub
                 ElseIf Account = "" Then
@@ -133,7 +133,7 @@ Public Class frmEmailExchange
                     Exit Sub
             End Select
 
-            exchange.Url = New Uri("https://" & SmtpServer & "/ews/Exchange.asmx")
+            exchange.Url = New Uri("https://" & ExchangeServer & "/ews/Exchange.asmx")
             exchange.Credentials = New WebCredentials(Account, Password, Domain)
 
             ' This callback is process-wide and must be set before Send to cover the HTTPS call.
