@@ -22,7 +22,7 @@ Public Class frmEmailExchange
                     ' i starts at 0, so index 0 (the executable path) is skipped and later
                     ' positions map to fields in a fixed order.
                     Select Case i
-                        Case 0, -1
+                        Case 0
 
                         Case 1
                             ExchangeServer = argument
@@ -215,7 +215,6 @@ Public Class frmEmailExchange
         ' it is passed to AddSeconds, it adds only that many seconds.
         Const OneSec As Double = 1.0# / (1440.0# * 60.0#)
         Dim dblWaitTil As Date
-        Now.AddSeconds(OneSec)
         dblWaitTil = Now.AddSeconds(OneSec).AddSeconds(dblSecs)
         ' The busy wait pumps messages so the label can repaint and the window stays responsive.
         Do Until Now > dblWaitTil
