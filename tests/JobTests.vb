@@ -51,7 +51,7 @@ Public Class StandInExchange
     End Sub
 End Class
 
-' One test a job of ../shared/JOBS.md: each runs PNEmailExchangeForm.exe as a user does and reads
+' One test a job of the program: each runs PNEmailExchangeForm.exe as a user does and reads
 ' what the stand-in server delivered.
 Public Class JobTests
     Implements IClassFixture(Of StandInExchange), IDisposable
